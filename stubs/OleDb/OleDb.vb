@@ -74,6 +74,7 @@ Namespace Global.System.Data.OleDb
             Dim wiersze = IO.File.ReadAllLines(IO.Path.Combine(Command.Connection.Folder, plik), Command.Connection.Kodowanie).
                 Skip(If(ini("ColNameHeader").ToUpper = "TRUE", 1, 0)).Where(Function(l) l.Trim <> "")
             If m.Groups(2).Success Then wiersze = wiersze.Take(CInt(m.Groups(2).Value))
+            Dim przed = dataTable.Rows.Count
             For Each l In wiersze
                 Dim pola = l.Split(separator)
                 Dim dr = dataTable.NewRow
@@ -82,7 +83,7 @@ Namespace Global.System.Data.OleDb
                 Next
                 dataTable.Rows.Add(dr)
             Next
-            Return wiersze.Count
+            Return dataTable.Rows.Count - przed
         End Function
 
         Sub Dispose()
