@@ -44,7 +44,7 @@ Public Module JK_Wczytaj_CSV5
                 Dim reader As New StreamReader(ofd.FileName)
                 Dim fileContent As String = reader.ReadToEnd()
                 reader.Close()
-                fileContent = fileContent.Replace(vbLf, vbCrLf)
+                fileContent = fileContent.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
 
                 Dim writer As New StreamWriter(ofd.FileName.Replace(ofd.SafeFileName, "") & "tmp_plik.csv", False)
                 writer.Write(fileContent)
@@ -247,14 +247,14 @@ Public Module JK_Wczytaj_CSV5
                     Dim _Pozycja As New Dokument_VAT_Class.Pozycja
                     _Pozycja.Kategoria_Opis = dr("nazwa_pozycji")
 
-                    ' The CSV uses "." as the decimal point. The comma form is what the conversion
-                    ' expects when the current culture uses comma decimals.
-                    _Pozycja.Netto = dr("pozycja_kwota_netto").ToString.Replace(".", ",")
+                    ' The CSV uses "." as the decimal point. The conversion follows the current
+                    ' culture, so the point becomes that culture's decimal separator.
+                    _Pozycja.Netto = dr("pozycja_kwota_netto").ToString.Replace(".", Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator)
                     ' An empty or non-numeric rate makes CDbl throw, which aborts the whole load
                     ' through the outer Catch.
-                    _Pozycja.StawkaVAT = CDbl(dr("pozycja_stawka_vat").ToString.Replace(".", ","))
+                    _Pozycja.StawkaVAT = CDbl(dr("pozycja_stawka_vat").ToString.Replace(".", Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator))
                     _Pozycja.StawkaVAT_Flaga = StawkaVAT_Flaga_Enum.Dodatni
-                    _Pozycja.VAT = dr("pozycja_kwota_vat").ToString.Replace(".", ",")
+                    _Pozycja.VAT = dr("pozycja_kwota_vat").ToString.Replace(".", Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator)
 
                     _NowyDokument.Pozycje_AddNew(_Pozycja)
 

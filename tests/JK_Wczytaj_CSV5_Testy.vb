@@ -113,6 +113,20 @@ Public Class JK_Wczytaj_CSV5_Testy
         Assert.Equal(1, _Dokumenty.Dokumenty_VAT.Single.Pozycje.Count)
     End Sub
 
+    <Fact>
+    Sub Kwoty_z_kropka_niezaleznie_od_kultury()
+        Dim kultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Wczytaj(Wiersz("nr_faktury=FV/1", "pozycja_kwota_netto=100.50", "pozycja_stawka_vat=8.5", "pozycja_kwota_vat=8.54"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = kultura
+        End Try
+
+        Dim p = _Dokumenty.Dokumenty_VAT.Single.Pozycje.Single
+        Assert.Equal({100.5D, 8.5D, 8.54D}, {p.Netto, p.StawkaVAT, p.VAT})
+    End Sub
+
     Sub Dispose() Implements IDisposable.Dispose
         Okno.Close()
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
