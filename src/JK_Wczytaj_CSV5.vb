@@ -68,8 +68,7 @@ Public Module JK_Wczytaj_CSV5
                         Dim _LK() As String = ("nr_faktury;rodzaj_faktury;data_wystawienia;data_wykonania_uslugi;miejscowosc;nabywca_nazwa;nabywca_nip;nabywca_pesel;nabywca_kod_pocztowy;nabywca_adres_ulica_nr;nabywca_miejscowosc;nabywca_panstwo;odbiorca_nazwa;odbiorca_kod_pocztowy;odbiorca_adres_ulica_nr;odbiorca_miejscowosc;odbiorca_panstwo;nazwa_pozycji;pozycja_kwota_netto;pozycja_stawka_vat;pozycja_kwota_vat;pozycja_kwota_brutto;pozycja_ilosc;j.m.;waluta;gtu;forma_platnosci;data_platnosci;data_splaty;status;sw;ee;tp;tt_wnt;tt_d;mr_t;mr_uz;I_42;I_63;b_spv;b_spv_dostawa;b_mpv_prowizja;nr_paragonu;uwagi;pkwiu").Split(";")
                         ' Columns are mapped by position, so this list must follow the CSV column
                         ' order. Every column is read as text, and amounts are converted later.
-                        Dim lk_ilosc As Integer = _LK.Length
-                        For i = 1 To lk_ilosc
+                        For i = 1 To _LK.Length
                             writer2.WriteLine("Col" & i & "=" & _LK(i - 1) & " Text Width 100")
                         Next
 
